@@ -924,7 +924,12 @@ Friend Class LabelPrinter
             If Not IsNothing(Value) Then
                 strAssignedPrinter = Value.Trim
                 If strAssignedPrinter <> "" Then
-                    PrintDocument1.PrinterSettings.PrinterName = strAssignedPrinter
+                    Try
+                        PrintDocument1.PrinterSettings.PrinterName = strAssignedPrinter
+                    Catch ex As NullReferenceException
+                        ' Mono throws here for a name that CUPS does not know, after storing
+                        ' it, so IsValid then reports that name as not valid.
+                    End Try
                 End If
             End If
 

@@ -269,10 +269,10 @@ Friend Class LabelRequestProcessor
                 ' Checking if the label image was requested to be a PDF, if so extracting the pdf data
                 If ReturnedResponse._imageType = USPSSignatureConfirmationService.ImageTypes.PDF Then
                     'flagging the response object for PDF
-                    ReturnedResponse._pdfRecord.ImageFound = True
+                    ReturnedResponse._pdfRecord.USPSResponseActivatedImageTypePage = True
                 ElseIf ReturnedResponse._imageType = USPSSignatureConfirmationService.ImageTypes.TIFF Then
                     'flagging the response object for TIFF
-                    ReturnedResponse._graphicRecord.ImageFound = True
+                    ReturnedResponse._graphicRecord.USPSResponseActivatedImageTypeImage = True
                 End If
 
                 ' Getting Signature Confirmation Number out of the response and saving it in the return label request object
@@ -287,11 +287,11 @@ Friend Class LabelRequestProcessor
                     If ReturnedResponse._imageType = USPSSignatureConfirmationService.ImageTypes.PDF Then
                         ' PDF is kept as raw bytes and TIFF is decoded into an Image. A bad base64
                         ' string or image data throws into the Catch below.
-                        ReturnedResponse._pdfRecord.ImageInBytes = Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationLabel").InnerText)
+                        ReturnedResponse._pdfRecord.PDFPreshippedPackageLabel = Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationLabel").InnerText)
                     ElseIf ReturnedResponse._imageType = USPSSignatureConfirmationService.ImageTypes.TIFF Then
                         ' Image.FromStream needs its stream to stay open while the image is in
                         ' use, so the stream is left to live with the image.
-                        ReturnedResponse._graphicRecord.TIFFImage = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationLabel").InnerText)))
+                        ReturnedResponse._graphicRecord.imgShippingLabelPage = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationLabel").InnerText)))
                     End If
                 End If
 
@@ -338,13 +338,13 @@ Friend Class LabelRequestProcessor
                 ' Getting Signature Confirmation Receipt out of the response and saving it in the return label request object
                 If TheTransaction.XMLResponse.SelectNodes("//" & RequestName & "Response/SignatureConfirmationReceipt").Count <> 0 Then
                     If ReturnedResponse._imageType = USPSSignatureConfirmationService.ImageTypes.PDF Then
-                        ReturnedResponse._pdfRecord.CustomerReceiptInBytes = Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationReceipt").InnerText)
-                        ReturnedResponse._pdfRecord.CreatedCustomerReceipt = True
+                        ReturnedResponse._pdfRecord.PDFCustomerReceipt = Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationReceipt").InnerText)
+                        ReturnedResponse._pdfRecord.CustomerReceiptPageFound = True
                     ElseIf ReturnedResponse._imageType = USPSSignatureConfirmationService.ImageTypes.TIFF Then
                         ' For TIFF the receipt is decoded into an Image, whereas for PDF it is
                         ' kept as bytes.
-                        ReturnedResponse._graphicRecord.CustomerReceiptInBytes = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationReceipt").InnerText)))
-                        ReturnedResponse._graphicRecord.CreatedCustomersReceipt = True
+                        ReturnedResponse._graphicRecord.imgCustomerReceiptPage = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/SignatureConfirmationReceipt").InnerText)))
+                        ReturnedResponse._graphicRecord.CustomerReceiptPageFound = True
                     End If
                 End If
             Catch ex As Exception

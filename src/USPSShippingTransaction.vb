@@ -201,7 +201,7 @@ Public Class USPSShippingTransaction
             Else
                 Try
                     ' Checking if Email Address is Valid
-                    IsEmailAddressValid = ShippingUtilities.CheckIfEmailIsValid(EmailAddressToCheck)
+                    IsEmailAddressValid = ShippingUtilities.IsValidEmailAddress(EmailAddressToCheck)
 
                 Catch ex As Exception
                     ' Invalid Email Address
@@ -330,11 +330,11 @@ Public Class USPSShippingTransaction
             ' if it is not, then running code below, if it is - exit
             If IsNothing(value) = False Then
                 ' Five-digit, ZIP+4 and nine-digit forms are reduced with ExtractFiveDigitZip.
-                If ShippingUtilities.IsValidZipCode5(value) = True Then
+                If ShippingUtilities.IsValidZip5Pattern(value) = True Then
                     mAlternateShipFromZipCode = ShippingUtilities.ExtractFiveDigitZip(value)
-                ElseIf ShippingUtilities.IsValidZipCode5Plus4(value) = True Then
+                ElseIf ShippingUtilities.IsValidZip9(value) = True Then
                     mAlternateShipFromZipCode = ShippingUtilities.ExtractFiveDigitZip(value)
-                ElseIf ShippingUtilities.IsValidZipCode9Cart(value) = True Then
+                ElseIf ShippingUtilities.IsValidZip5(value) = True Then
                     mAlternateShipFromZipCode = ShippingUtilities.ExtractFiveDigitZip(value)
                 Else
                     ' Unrecognised text is kept rather than rejected and is sent as POZipCode. An

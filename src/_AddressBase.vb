@@ -60,13 +60,13 @@ Public Class _AddressBase
     ''' </summary>
     Private Sub SetAndSeparateZip5Zip4(ByRef inputValue As String, ByRef zip5Holder As String, ByRef zip4Holder As String, ByVal subZip4Value As Boolean)
         'don't know what possibilities we have
-        If ShippingUtilities.ExtractZipPlus4(inputValue) Then
+        If ShippingUtilities.IsValidZip9(inputValue) Then
             zip5Holder = ShippingUtilities.ExtractFiveDigitZip(inputValue)
             ' Takes the four characters after a five-digit part and one separator. For example,
             ' "12345-6789" gives "6789". Input shorter than ten characters throws
             ' ArgumentOutOfRangeException.
             zip4Holder = inputValue.Substring(6, 4)
-        ElseIf ShippingUtilities.ExtractNineDigitZip(inputValue) Then
+        ElseIf ShippingUtilities.IsValidZip5(inputValue) Then
             zip5Holder = ShippingUtilities.ExtractFiveDigitZip(inputValue)
             ' With no separator the plus-four part starts at offset 5. For example, "123456789"
             ' gives "6789".
@@ -76,7 +76,7 @@ Public Class _AddressBase
         Else
             ' Only the field being set changes here; the other ZIP part keeps its previous value.
             If Not subZip4Value Then
-                If ShippingUtilities.ExtractFiveDigitZip(inputValue) Then
+                If ShippingUtilities.IsValidZip5Pattern(inputValue) Then
                     zip5Holder = ShippingUtilities.ExtractFiveDigitZip(inputValue)
                 Else
                     ' Input that matches no pattern is stored trimmed but otherwise unchanged.
@@ -84,7 +84,7 @@ Public Class _AddressBase
                 End If
                 'we're just doig zip4 to make sure we remove the dash
             Else
-                If ShippingUtilities.ExtractFourDigitZip(inputValue) Then
+                If ShippingUtilities.IsValidZip4(inputValue) Then
                     zip4Holder = ShippingUtilities.ExtractFourDigitZip(inputValue)
                 Else
                     zip4Holder = inputValue.Trim
