@@ -22,7 +22,7 @@ fi
 
 if [ ! -f "$cert/server.pfx" ]; then
   mkdir -p "$cert"
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=USPS Web Tools stand-in CA" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=USPS Web Tools stand-in CA $(date +%s%N)" \
     -addext basicConstraints=critical,CA:TRUE -addext keyUsage=keyCertSign,cRLSign \
     -keyout "$cert/ca.key" -out "$cert/ca.crt" 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=secure.shippingapis.com" \
