@@ -66,16 +66,9 @@ Friend Module WebToolsService
         Dim zip5 As String = Field(request, "ToZip5")
         Dim number As String = TrackingNumber(zip5)
         Dim imageType As String = Field(request, "ImageType")
-        Dim lines As New List(Of String) From {"SIGNATURE CONFIRMATION - " & Field(request, "ServiceType").ToUpperInvariant(), "FROM:"}
-        For Each part As String In {"Name", "Firm", "Address1", "Address2"}
-            If Field(request, "From" & part) <> "" Then lines.Add("  " & Field(request, "From" & part).ToUpperInvariant())
-        Next
-        lines.Add("  " & (Field(request, "FromCity") & " " & Field(request, "FromState") & " " & Field(request, "FromZip5")).ToUpperInvariant())
-        lines.Add("TO:")
-        For Each part As String In {"Name", "Firm", "Address1", "Address2"}
-            If Field(request, "To" & part) <> "" Then lines.Add("  " & Field(request, "To" & part).ToUpperInvariant())
-        Next
-        lines.Add("  " & (Field(request, "ToCity") & " " & Field(request, "ToState") & " " & zip5 & " " & Field(request, "ToZip4")).ToUpperInvariant())
+        Dim lines As New List(Of String) From {"SIGNATURE CONFIRMATION - " & Field(request, "ServiceType").ToUpperInvariant()}
+        AddAddressLines(lines, request, "From")
+        AddAddressLines(lines, request, "To")
         lines.Add("SIGNATURE CONFIRMATION NUMBER " & number)
 
         reply.Add(New XElement("SignatureConfirmationNumber", number))
@@ -89,6 +82,15 @@ Friend Module WebToolsService
         End If
         Return "<?xml version=""1.0"" encoding=""UTF-8""?>" & reply.ToString(SaveOptions.DisableFormatting)
     End Function
+
+    ' The label's lines for the From or To address: a heading, then the parts that are given.
+    Private Sub AddAddressLines(lines As List(Of String), request As XElement, side As String)
+        lines.Add(side.ToUpperInvariant() & ":")
+        For Each part As String In {"Name", "Firm", "Address1", "Address2"}
+            If Field(request, side & part) <> "" Then lines.Add("  " & Field(request, side & part).ToUpperInvariant())
+        Next
+        lines.Add(("  " & Field(request, side & "City") & " " & Field(request, side & "State") & " " & Field(request, side & "Zip5") & " " & Field(request, side & "Zip4")).TrimEnd().ToUpperInvariant())
+    End Sub
 
     ' 91, the destination ZIP (zeros when none), a running serial of 14 digits and a check digit.
     Private Function TrackingNumber(zip5 As String) As String

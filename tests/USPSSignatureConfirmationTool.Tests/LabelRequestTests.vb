@@ -10,10 +10,14 @@ Public Class LabelRequestTests
     Private ReadOnly service As USPSSignatureConfirmationService = TestUnlock.UnlockedService()
 
     Public Sub New()
-        service.USPSUserID = "TESTUSER"
-        service.ProxyEnabled = True
-        service.ProxyAddress = "127.0.0.1"
-        service.ProxyPort = StandInPort
+        UseStandIn(service)
+    End Sub
+
+    Friend Shared Sub UseStandIn(target As USPSSignatureConfirmationService)
+        target.USPSUserID = "TESTUSER"
+        target.ProxyEnabled = True
+        target.ProxyAddress = "127.0.0.1"
+        target.ProxyPort = StandInPort
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -60,10 +60,7 @@ Public Class PrintingTests
     End Sub
 
     Private Shared Function SuccessfulTifResponse(service As USPSSignatureConfirmationService) As USPSLabelResponse
-        service.USPSUserID = "TESTUSER"
-        service.ProxyEnabled = True
-        service.ProxyAddress = "127.0.0.1"
-        service.ProxyPort = LabelRequestTests.StandInPort
+        LabelRequestTests.UseStandIn(service)
         Try
             Dim response = service.SignatureConfirmationLabelRequest(LabelRequestTests.Transaction(USPSSignatureConfirmationService.ImageTypes.TIFF))
             Assert.True(response.TransactionSuccessful, response.TransactionErrorMessage)
