@@ -646,7 +646,7 @@ End Class
 ''' Both page arrays start empty. The save functions refuse unless the active flag is set and
 ''' the page has bytes.
 ''' </summary>
-Public Class _PDFRecord
+<Serializable()> Public Class _PDFRecord
 
     Friend PDFCustomerReceipt() As Byte
     Friend CustomerReceiptPageFound As Boolean = False
@@ -747,8 +747,9 @@ Public Class _PDFRecord
             ' FileMode.Create replaces an existing file. Any IO error returns False instead of
             ' throwing.
             objStream = New FileStream(FileName, FileMode.Create)
-            objStream.Write(PDFImageData, 0, PDFImageData.Length)
-            objStream.Close()
+            Using objStream
+                objStream.Write(PDFImageData, 0, PDFImageData.Length)
+            End Using
             Return True
 
         Catch exc As Exception
@@ -861,6 +862,7 @@ Friend Class LabelPrinter
                     ' its aspect ratio.
                     imgImage = ResponseObject.GraphicLabelImageResponse.imgShippingLabelPage.GetThumbnailImage(850, 1100, Nothing, Nothing)
                     PrintDocument1.Print()
+                    imgImage.Dispose()
 
                     'print customer receipt
                     If ResponseObject.GraphicLabelImageResponse.CustomerReceiptPageFound Then
@@ -881,6 +883,7 @@ Friend Class LabelPrinter
                     ErrorMessage = "DOCUMENT FAILED TO PRINT: " & exc.ToString
                     Exit Try
                 Finally
+                    If Not IsNothing(imgImage) Then imgImage.Dispose()
                     printMutex.ReleaseMutex()
                 End Try
 
@@ -970,7 +973,7 @@ End Class
 ''' USPSResponseActivatedImageTypeImage is True, and reads the receipt only when
 ''' CustomerReceiptPageFound is also True.
 ''' </summary>
-Public Class _GraphicRecord
+<Serializable()> Public Class _GraphicRecord
 
     'hold both customer receipt version of image and preshipped label as well
     'similiar layout
@@ -1120,7 +1123,7 @@ Friend Module ShippingUtilities
 
     Friend ReadOnly Property IsValidZip5(ByVal str As String) As Boolean
         Get
-            rgxPattern = New Regex(strNineDigitPattern)
+            rgxPattern = New Regex(strFiveDigitPattern & "$")
             Return rgxPattern.IsMatch(str)
         End Get
     End Property
@@ -1229,10 +1232,10 @@ Friend Module ShippingUtilities
 
             sResponse = New StreamReader(reqObject.GetResponse().GetResponseStream())
             ' LoadXml throws on a reply that is not XML, and that goes to the same Catch as a
-            ' network error.
-            HTTPSRequestResponse.XMLResponse.LoadXml(sResponse.ReadToEnd())
-
-            sResponse.Close()
+            ' network error, after Using has closed the reply.
+            Using sResponse
+                HTTPSRequestResponse.XMLResponse.LoadXml(sResponse.ReadToEnd())
+            End Using
 
         Catch ex As Exception
             HTTPSRequestResponse.IsError = True
@@ -1299,12 +1302,14 @@ Friend Module ShippingUtilities
             oWriter = New StreamWriter(reqObject.GetRequestStream())
             ' The body must be fully written and the writer closed before GetResponse, because
             ' the request declared its length up front.
-            oWriter.Write(USPSHTTPSRequestResponse.SB.ToString)
-            oWriter.Close()
+            Using oWriter
+                oWriter.Write(USPSHTTPSRequestResponse.SB.ToString)
+            End Using
 
             sResponse = New StreamReader(reqObject.GetResponse().GetResponseStream)
-            USPSHTTPSRequestResponse.XMLResponse.LoadXml(sResponse.ReadToEnd())
-            sResponse.Close()
+            Using sResponse
+                USPSHTTPSRequestResponse.XMLResponse.LoadXml(sResponse.ReadToEnd())
+            End Using
 
         Catch ex As Exception
             USPSHTTPSRequestResponse.IsError = True
@@ -1368,12 +1373,14 @@ Friend Module ShippingUtilities
 
             'Push data to server
             oWriter = New StreamWriter(reqObject.GetRequestStream())
-            oWriter.Write(USPSHTTPSRequestResponse.SB.ToString)
-            oWriter.Close()
+            Using oWriter
+                oWriter.Write(USPSHTTPSRequestResponse.SB.ToString)
+            End Using
 
             sResponse = New StreamReader(reqObject.GetResponse().GetResponseStream)
-            USPSHTTPSRequestResponse.XMLResponse.LoadXml(sResponse.ReadToEnd())
-            sResponse.Close()
+            Using sResponse
+                USPSHTTPSRequestResponse.XMLResponse.LoadXml(sResponse.ReadToEnd())
+            End Using
 
         Catch ex As Exception
             USPSHTTPSRequestResponse.IsError = True
@@ -1392,11 +1399,12 @@ Friend Module ShippingUtilities
     Friend Function UnescapeXml(ByVal XMLString As String) As String
         If IsNothing(XMLString) Then Return ""
         ' This reverses EscapeXmlText for these five entities only. Nothing gives "".
-        XMLString = XMLString.Replace("&amp;", "&")
         XMLString = XMLString.Replace("&lt;", "<")
         XMLString = XMLString.Replace("&gt;", ">")
         XMLString = XMLString.Replace("&apos;", "'")
         XMLString = XMLString.Replace("&quot;", """")
+        ' "&amp;" goes last, so "&amp;lt;" gives back "&lt;" and not "<".
+        XMLString = XMLString.Replace("&amp;", "&")
         Return XMLString
     End Function
 

@@ -334,7 +334,7 @@ Public Class USPSShippingTransaction
                     mAlternateShipFromZipCode = ShippingUtilities.ExtractFiveDigitZip(value)
                 ElseIf ShippingUtilities.IsValidZip9(value) = True Then
                     mAlternateShipFromZipCode = ShippingUtilities.ExtractFiveDigitZip(value)
-                ElseIf ShippingUtilities.IsValidZip5(value) = True Then
+                ElseIf ShippingUtilities.ExtractNineDigitZip(value) <> "" Then
                     mAlternateShipFromZipCode = ShippingUtilities.ExtractFiveDigitZip(value)
                 Else
                     ' Unrecognised text is kept rather than rejected and is sent as POZipCode. An

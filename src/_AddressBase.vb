@@ -1,7 +1,7 @@
 '''<summary>
 ''' The address base class.
 '''</summary>
-Public Class _AddressBase
+<Serializable()> Public Class _AddressBase
     Private p_StreetAddress As String = ""
     Private p_SuiteOrApartment As String = ""
     Private p_City As String = ""
@@ -66,7 +66,7 @@ Public Class _AddressBase
             ' "12345-6789" gives "6789". Input shorter than ten characters throws
             ' ArgumentOutOfRangeException.
             zip4Holder = inputValue.Substring(6, 4)
-        ElseIf ShippingUtilities.IsValidZip5(inputValue) Then
+        ElseIf ShippingUtilities.ExtractNineDigitZip(inputValue) <> "" Then
             zip5Holder = ShippingUtilities.ExtractFiveDigitZip(inputValue)
             ' With no separator the plus-four part starts at offset 5. For example, "123456789"
             ' gives "6789".

@@ -27,6 +27,8 @@ Public Class TransactionRulesTests
         address.Zip4 = "0004"
         Assert.Equal("20260", address.Zip5)
         Assert.Equal("0004", address.Zip4)
+        Assert.True(ShippingUtilities.IsValidZip5("20260"))
+        Assert.False(ShippingUtilities.IsValidZip5("202600004"))
     End Sub
 
     <Fact>
