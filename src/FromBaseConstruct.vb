@@ -862,10 +862,10 @@ Friend Class LabelPrinter
                     ' its aspect ratio.
                     imgImage = ResponseObject.GraphicLabelImageResponse.imgShippingLabelPage.GetThumbnailImage(850, 1100, Nothing, Nothing)
                     PrintDocument1.Print()
-                    imgImage.Dispose()
 
                     'print customer receipt
                     If ResponseObject.GraphicLabelImageResponse.CustomerReceiptPageFound Then
+                        imgImage.Dispose()
                         imgImage = ResponseObject.GraphicLabelImageResponse.imgCustomerReceiptPage.GetThumbnailImage(850, 1100, Nothing, Nothing)
                         PrintDocument1.Print()
                     End If
