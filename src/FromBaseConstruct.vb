@@ -826,7 +826,7 @@ Friend Class LabelPrinter
 
     End Function
 
-    Friend Function PrintLabel(ByVal ResponseObject As USPSSignatureConfirmationTool.USPSLabelResponse, ByRef ErrorMessage As String, ByVal DAddin As LicenseChecker) As Boolean
+    Friend Function PrintLabel(ByVal ResponseObject As USPSSignatureConfirmationTool.USPSLabelResponse, ByRef ErrorMessage As String, ByVal KeyManager As LicenseChecker) As Boolean
 
         ' False is the default result. ErrorMessage stays "" only when every page printed.
         PrintLabel = False
@@ -834,7 +834,7 @@ Friend Class LabelPrinter
 
 
         'first validate the unlock status
-        DAddin.RefreshUnlockStatus()
+        KeyManager.RefreshUnlockStatus()
 
         'print shipping label first
         'if a customer receipt was found print that one also
@@ -847,7 +847,7 @@ Friend Class LabelPrinter
                 ErrorMessage = "PRINTER IS NOT ASSIGNED"
             ElseIf Not IsAssignedPrinterValid Then
                 ErrorMessage = "ASSIGNED PRINTER '" & strAssignedPrinter & "' IS NOT VALID"
-            ElseIf Not DAddin.IsDLLUnlocked Then
+            ElseIf Not KeyManager.IsDLLUnlocked Then
                 ErrorMessage = "DLL HAS NOT BEEN UNLOCKED"
             Else
 
@@ -1048,21 +1048,21 @@ Friend Module ShippingUtilities
     ''' </summary>
     Friend _timeoutMilliseconds As Integer = 60000
 
-    Friend Function FormatMonthYear(ByVal JulianDate As Date) As String
+    Friend Function FormatMonthYear(ByVal DateToFormat As Date) As String
 
-        If IsNothing(JulianDate) Then Return ""
+        If IsNothing(DateToFormat) Then Return ""
         ' The result is six characters: the month padded to two digits, then the four-digit
         ' year.
-        Return Format(JulianDate, "MMyyyy")
+        Return Format(DateToFormat, "MMyyyy")
 
     End Function
 
-    Friend Function FormatDate(ByVal JulianDate As Date) As String
+    Friend Function FormatDate(ByVal DateToFormat As Date) As String
 
 
-        If IsNothing(JulianDate) Then Return ""
+        If IsNothing(DateToFormat) Then Return ""
         ' The result is eight characters: year, then month, then day, each padded.
-        Return Format(JulianDate, "yyyyMMdd")
+        Return Format(DateToFormat, "yyyyMMdd")
 
     End Function
 
@@ -1187,7 +1187,7 @@ Friend Module ShippingUtilities
         'the string builder holds the whole url and
         'query string information
 
-        Dim objproxyTest As NetworkCredential
+        Dim objProxyCredentials As NetworkCredential
         Dim reqObject As WebRequest
         Dim sResponse As StreamReader
 
@@ -1207,9 +1207,9 @@ Friend Module ShippingUtilities
 
                 'assign credentials 
                 If _proxySettings.ProxyDomain <> "" Then
-                    objproxyTest = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword, _proxySettings.ProxyDomain)
+                    objProxyCredentials = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword, _proxySettings.ProxyDomain)
                 Else
-                    objproxyTest = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword)
+                    objProxyCredentials = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword)
                 End If
 
                 'set up proxy
@@ -1224,7 +1224,7 @@ Friend Module ShippingUtilities
                 End If
 
                 'assign proxy info
-                objProxy.Credentials = objproxyTest
+                objProxy.Credentials = objProxyCredentials
 
                 reqObject.Proxy = objProxy
 
@@ -1250,7 +1250,7 @@ Friend Module ShippingUtilities
     Friend Sub PostXmlToUps(ByVal USPSHTTPSRequestResponse As ServiceResponse, ByVal UPSHostURL As String)
 
 
-        Dim objproxyTest As NetworkCredential
+        Dim objProxyCredentials As NetworkCredential
         Dim oWriter As StreamWriter
         Dim reqObject As WebRequest
         Dim sResponse As StreamReader
@@ -1277,9 +1277,9 @@ Friend Module ShippingUtilities
 
                 'assign credentials 
                 If _proxySettings.ProxyDomain <> "" Then
-                    objproxyTest = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword, _proxySettings.ProxyDomain)
+                    objProxyCredentials = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword, _proxySettings.ProxyDomain)
                 Else
-                    objproxyTest = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword)
+                    objProxyCredentials = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword)
                 End If
 
                 'set up proxy
@@ -1292,7 +1292,7 @@ Friend Module ShippingUtilities
                 End If
 
                 'assign proxy info
-                objProxy.Credentials = objproxyTest
+                objProxy.Credentials = objProxyCredentials
 
                 reqObject.Proxy = objProxy
 
@@ -1326,7 +1326,7 @@ Friend Module ShippingUtilities
     Friend Sub PostXmlToDhl(ByVal USPSHTTPSRequestResponse As ServiceResponse, ByVal DHLHostUrl As String)
 
 
-        Dim objproxyTest As NetworkCredential
+        Dim objProxyCredentials As NetworkCredential
         Dim oWriter As StreamWriter
         Dim reqObject As WebRequest
         Dim sResponse As StreamReader
@@ -1350,9 +1350,9 @@ Friend Module ShippingUtilities
 
                 'assign credentials 
                 If _proxySettings.ProxyDomain <> "" Then
-                    objproxyTest = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword, _proxySettings.ProxyDomain)
+                    objProxyCredentials = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword, _proxySettings.ProxyDomain)
                 Else
-                    objproxyTest = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword)
+                    objProxyCredentials = New NetworkCredential(_proxySettings.ProxyID, _proxySettings.ProxyPassword)
                 End If
 
                 'set up proxy
@@ -1365,7 +1365,7 @@ Friend Module ShippingUtilities
                 End If
 
                 'assign proxy info
-                objProxy.Credentials = objproxyTest
+                objProxy.Credentials = objProxyCredentials
 
                 reqObject.Proxy = objProxy
 

@@ -29,10 +29,10 @@ Friend Class LabelRequestProcessor
     ''' Replaces any partly filled response with a new one that carries only the error message.
     ''' Fields read before a failure are therefore never returned.
     ''' </summary>
-    Private Sub CreateErrorResponse(ByVal TransactionToProcess As ServiceResponse, ByRef ReturnedMIBResponse As USPSLabelResponse)
+    Private Sub CreateErrorResponse(ByVal TransactionToProcess As ServiceResponse, ByRef ReturnedResponse As USPSLabelResponse)
         'always return the error message from the transaction
-        ReturnedMIBResponse = New USPSLabelResponse
-        ReturnedMIBResponse._transactionErrorMessage = TransactionToProcess.TransactionErrorMessage
+        ReturnedResponse = New USPSLabelResponse
+        ReturnedResponse._transactionErrorMessage = TransactionToProcess.TransactionErrorMessage
     End Sub
 
     ' ===============================================================================
