@@ -1041,7 +1041,6 @@ Friend Module ShippingUtilities
     ''' gives "0123456789", which passes.
     ''' </summary>
     Private Const strPhoneNumberPattern As String = "^(\d{10})(?x)$"
-    Private rgxPattern As Regex
     Friend _proxySettings As New ProxySettings
     ''' <summary>
     ''' This is 60 seconds, and all three senders use it.
@@ -1108,8 +1107,7 @@ Friend Module ShippingUtilities
 
     Friend ReadOnly Property IsValidEmailAddress(ByVal str As String) As Boolean
         Get
-            rgxPattern = New Regex(strEmailPattern, RegexOptions.IgnoreCase)
-            Return rgxPattern.IsMatch(str)
+            Return Regex.IsMatch(str, strEmailPattern, RegexOptions.IgnoreCase)
         End Get
     End Property
 
@@ -1123,8 +1121,7 @@ Friend Module ShippingUtilities
 
     Friend ReadOnly Property IsValidZip5(ByVal str As String) As Boolean
         Get
-            rgxPattern = New Regex(strFiveDigitPattern & "$")
-            Return rgxPattern.IsMatch(str)
+            Return Regex.IsMatch(str, strFiveDigitPattern & "$")
         End Get
     End Property
 
@@ -1140,16 +1137,14 @@ Friend Module ShippingUtilities
 
     Friend ReadOnly Property IsValidZip9(ByVal str As String) As Boolean
         Get
-            rgxPattern = New Regex(strZip9Pattern)
-            Return rgxPattern.IsMatch(str)
+            Return Regex.IsMatch(str, strZip9Pattern)
         End Get
     End Property
 
 
     Friend ReadOnly Property IsValidZip5Pattern(ByVal str As String) As Boolean
         Get
-            rgxPattern = New Regex(strFiveDigitPattern)
-            Return rgxPattern.IsMatch(str)
+            Return Regex.IsMatch(str, strFiveDigitPattern)
         End Get
     End Property
 
@@ -1171,8 +1166,7 @@ Friend Module ShippingUtilities
 
     Friend ReadOnly Property IsValidZip4(ByVal str As String) As Boolean
         Get
-            rgxPattern = New Regex(strZip4Pattern)
-            Return rgxPattern.IsMatch(str)
+            Return Regex.IsMatch(str, strZip4Pattern)
         End Get
     End Property
 

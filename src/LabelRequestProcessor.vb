@@ -319,15 +319,15 @@ Friend Class LabelRequestProcessor
                 If TheTransaction.XMLResponse.SelectNodes("//" & RequestName & "Response/ToState").Count <> 0 Then
                     ' Unlike the name and street fields, this value is not passed through
                     ' UnescapeXml.
-                    ReturnedResponse._address.State = (TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/ToState").InnerText)
+                    ReturnedResponse._address.State = TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/ToState").InnerText
                 End If
 
                 If TheTransaction.XMLResponse.SelectNodes("//" & RequestName & "Response/ToZip5").Count <> 0 Then
-                    ReturnedResponse._address.Zip5 = (TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/ToZip5").InnerText)
+                    ReturnedResponse._address.Zip5 = TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/ToZip5").InnerText
                 End If
 
                 If TheTransaction.XMLResponse.SelectNodes("//" & RequestName & "Response/ToZip4").Count <> 0 Then
-                    ReturnedResponse._address.Zip4 = (TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/ToZip4").InnerText)
+                    ReturnedResponse._address.Zip4 = TheTransaction.XMLResponse.SelectSingleNode("//" & RequestName & "Response/ToZip4").InnerText
                 End If
 
                 ' Extracting the postnet ID from the the response

@@ -395,7 +395,7 @@ Public Class USPSShippingTransaction
                     ' Converted to whole ounces with Decimal.Round, which rounds halves to even:
                     ' 0.09375 lb gives 1.5, which becomes 2 oz, and 0.15625 lb gives 2.5, which
                     ' also becomes 2 oz. Negative pounds are ignored.
-                    mWeightInOunces = CType(CInt(Decimal.Round(value * 16, 0)), Integer)
+                    mWeightInOunces = CInt(Decimal.Round(value * 16, 0))
                 End If
             End If
         End Set

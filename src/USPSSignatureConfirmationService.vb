@@ -108,7 +108,7 @@ Public Class USPSSignatureConfirmationService
         mShippingTransaction.ConsigneeAddressInformation.City = "MEMPHIS"
         mShippingTransaction.ConsigneeAddressInformation.State = "TN"
 
-        mShippingTransaction.WeightInOunces = CInt("2")
+        mShippingTransaction.WeightInOunces = 2
         mShippingTransaction.Service = USPSShippingTransaction.Services.Priority
         mShippingTransaction.LabelImageType = USPSSignatureConfirmationService.ImageTypes.TIFF
 
@@ -136,7 +136,7 @@ Public Class USPSSignatureConfirmationService
         mShippingTransaction.ConsigneeAddressInformation.State = "TN"
         mShippingTransaction.ConsigneeAddressInformation.Zip5 = "381195718"
 
-        mShippingTransaction.WeightInOunces = CInt("2")
+        mShippingTransaction.WeightInOunces = 2
         mShippingTransaction.Service = USPSShippingTransaction.Services.Priority
         mShippingTransaction.LabelImageType = USPSSignatureConfirmationService.ImageTypes.TIFF
         ' The setter reduces recognised ZIP forms to five digits before storing them.
