@@ -640,7 +640,7 @@ End Class
 
 #End Region
 
-#Region "PDF there for the getting--NEEDED for getimagelabel"
+#Region "Public Class--_PDFRecord"
 
 ''' <summary>
 ''' Both page arrays start empty. The save functions refuse unless the active flag is set and
@@ -786,7 +786,7 @@ End Class
 
 #End Region
 
-#Region "Hey there Printer"
+#Region "Private Class--LabelPrinter"
 
 Friend Class LabelPrinter
 
@@ -966,7 +966,7 @@ End Class
 
 #End Region
 
-#Region "Graphic there for the getting--NEEDED for getimagelabel"
+#Region "Public Class--_GraphicRecord"
 
 ''' <summary>
 ''' Both images are Nothing until set. PrintLabel reads imgShippingLabelPage only when

@@ -4,10 +4,6 @@ Option Explicit On
 
 Imports System.Xml
 Imports System
-Imports System.Drawing.Font
-Imports System.Drawing.Printing
-Imports System.Drawing.Printing.PrintDocument
-Imports System.Drawing.Text
 
 #Region "LabelRequestProcessor Private Class"
 ''' <summary>

@@ -1,9 +1,3 @@
-Imports System.Drawing
-Imports System.Drawing.Font
-Imports System.Drawing.Printing
-Imports System.Drawing.Printing.PrintDocument
-
-
 #Region "ShippingLicense Private Class"
 ''' <summary>
 ''' Holds the user ID sent as the USERID attribute of every request.
